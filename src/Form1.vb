@@ -1252,7 +1252,7 @@ Public Class Form1
                 If bTrackDetected = False Then
                     ' track.png must exist under the content folder and track ID, and only its
                     ' size is used. A missing file makes the Bitmap constructor throw.
-                    Dim bImgMinimapTest As New Bitmap(sContentFolderPath & "\" & sTrackID & "\track.png")
+                    Dim bImgMinimapTest As New Bitmap(Path.Combine(sContentFolderPath, sTrackID, "track.png"))
                     iTrackWidth = bImgMinimapTest.Width
                     iTrackHeight = bImgMinimapTest.Height
                     bTrackIsBaseTrack = False
