@@ -305,7 +305,7 @@ Public Class Form1
     ''' </summary>
     Function getTimeStringByGameFrame(ByVal iGameFrame As UInt32, ByVal iFormatType As Byte) As String
         Dim iMinutes As UInt16
-        Dim iSeconds As Byte
+        Dim iSeconds As Short
         Dim iHundredth As Byte
         iMinutes = Math.Floor(iGameFrame / (iGameFramesPerSecond * 60))
         iGameFrame = iGameFrame - (iMinutes * (iGameFramesPerSecond * 60))
