@@ -26,13 +26,16 @@ Public Class SpVoice
     ''' <summary>0 to 100, as in SAPI; espeak-ng's amplitude 100 is its normal loudness.</summary>
     Public Property Volume As Integer = 100
     Public Property Voice As SpVoiceToken
+    Private tVoices As List(Of SpVoiceToken)
 
     ''' <summary>
     ''' The voices espeak-ng has installed, in the order of "espeak-ng --voices": a table
-    ''' whose columns are priority, language, age/gender, voice name and file.
+    ''' whose columns are priority, language, age/gender, voice name and file. Read once,
+    ''' since the tool asks for the list at every sector it announces.
     ''' </summary>
     Public Function GetVoices() As List(Of SpVoiceToken)
-        Dim tVoices As New List(Of SpVoiceToken)
+        If tVoices IsNot Nothing Then Return tVoices
+        tVoices = New List(Of SpVoiceToken)
         Dim sLines() As String = RunEspeak("--voices", True).Split(ControlChars.Lf)
         For i As Integer = 1 To sLines.Length - 1
             Dim sColumns() As String = sLines(i).Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)

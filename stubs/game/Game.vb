@@ -48,6 +48,7 @@ Public Class GameWindow
     Private WithEvents tTimer As New Timer()
     Private iState As Integer = MenuState
     Private hDisplay As IntPtr = IntPtr.Zero
+    Private bFocused As Boolean = False
 
     Private Declare Function XOpenDisplay Lib "libX11.so.6" (ByVal sName As IntPtr) As IntPtr
     Private Declare Function XSetInputFocus Lib "libX11.so.6" (ByVal hDisplay As IntPtr, ByVal hWindow As IntPtr, ByVal iRevertTo As Integer, ByVal lTime As IntPtr) As Integer
@@ -81,19 +82,20 @@ Public Class GameWindow
 
     ''' <summary>
     ''' As a user activating the game: the pointer goes onto the window, which takes the keyboard
-    ''' focus; tried on each tick until the focus is there, since a window not yet shown can't take it.
+    ''' focus; tried on each tick until it is there, since a window not yet shown can't take it.
     ''' </summary>
     Private Sub TakeFocus()
         Dim hFocus As IntPtr, iRevertTo As Integer
         If hDisplay = IntPtr.Zero Then hDisplay = XOpenDisplay(IntPtr.Zero)
         XGetInputFocus(hDisplay, hFocus, iRevertTo)
-        If hFocus = Handle Then Return
+        bFocused = hFocus = Handle
+        If bFocused Then Return
         XWarpPointer(hDisplay, IntPtr.Zero, Handle, 0, 0, 0, 0, Width \ 2, Height \ 2)
         XSetInputFocus(hDisplay, Handle, 2, IntPtr.Zero)
     End Sub
 
     Private Sub tTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles tTimer.Tick
-        If iState < 0 Then TakeFocus()
+        If Not bFocused Then TakeFocus()
         Dim lRaceMilliseconds As Long = tStopwatch.ElapsedMilliseconds - MenuMilliseconds - CountdownMilliseconds
         Dim iNewState As Integer
         If lRaceMilliseconds < -CountdownMilliseconds Then
