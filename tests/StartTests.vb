@@ -6,13 +6,17 @@ Imports System.Threading
 Imports Xunit
 
 Public Class StartTests
-    ''' <summary>The voices espeak-ng lists, as "ID: description" lines counted from 0.</summary>
-    Public Shared Function EspeakVoices() As String()
+    ''' <summary>The columns of espeak-ng's voice list, one array per voice.</summary>
+    Private Shared Function EspeakVoiceRows() As String()()
         Dim tInfo As New ProcessStartInfo("espeak-ng", "--voices") With {.UseShellExecute = False, .RedirectStandardOutput = True}
         Using tProcess As Process = Process.Start(tInfo)
-            Dim sRows() As String = tProcess.StandardOutput.ReadToEnd().Split(ControlChars.Lf).Skip(1).Where(Function(s) s.Trim() <> "").ToArray()
-            Return sRows.Select(Function(s, i) i.ToString() & ": " & s.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)(3)).ToArray()
+            Return tProcess.StandardOutput.ReadToEnd().Split(ControlChars.Lf).Skip(1).Where(Function(s) s.Trim() <> "").Select(Function(s) s.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)).ToArray()
         End Using
+    End Function
+
+    ''' <summary>The language each voice ID stands for, as espeak-ng -v takes it.</summary>
+    Public Shared Function EspeakLanguages() As String()
+        Return EspeakVoiceRows().Select(Function(r) r(1)).ToArray()
     End Function
 
     <Fact>
@@ -29,7 +33,7 @@ Public Class StartTests
             Assert.Equal({"8", "8", "31", "8"}, sConfig.Skip(1).Take(4).ToArray())
             Assert.Equal("C:\Program Files (x86)\Steam\steamapps\workshop\content\1285230", sConfig(6))
             Assert.Equal({"2948979279", "1", "2", "1", "80"}, {sConfig(8), sConfig(10), sConfig(12), sConfig(14), sConfig(16)})
-            Assert.Equal(EspeakVoices(), sConfig.Skip(18).ToArray())
+            Assert.Equal(EspeakVoiceRows().Select(Function(r, i) i.ToString() & ": " & r(3)).ToArray(), sConfig.Skip(18).ToArray())
             Dim sLogs() As String = Directory.GetFiles(h.ToolFile("logs"))
             Assert.Single(sLogs)
             Assert.Matches("^log \d{4}( \d\d){5}\.txt$", Path.GetFileName(sLogs(0)))
