@@ -56,6 +56,14 @@ Public NotInheritable Class Harness
         XCloseDisplay(hDisplay)
     End Sub
 
+    ''' <summary>Puts the pointer on the screen's centre, over the overlay, with the focus following it.</summary>
+    Public Shared Sub PointAtScreenCentre()
+        Dim hDisplay As IntPtr = XOpenDisplay(IntPtr.Zero)
+        XWarpPointer(hDisplay, IntPtr.Zero, XDefaultRootWindow(hDisplay), 0, 0, 0, 0, Screen.PrimaryScreen.Bounds.Width \ 2, Screen.PrimaryScreen.Bounds.Height \ 2)
+        XSetInputFocus(hDisplay, New IntPtr(1), 0, IntPtr.Zero)
+        XCloseDisplay(hDisplay)
+    End Sub
+
     Public Shared Function WaitFor(ByVal tCondition As Func(Of Boolean), ByVal iSeconds As Integer) As Boolean
         Dim tEnd As DateTime = DateTime.Now.AddSeconds(iSeconds)
         While DateTime.Now < tEnd

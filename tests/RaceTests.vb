@@ -4,6 +4,7 @@ Imports System.Drawing.Imaging
 Imports System.IO
 Imports System.Linq
 Imports System.Text.RegularExpressions
+Imports System.Windows.Forms
 Imports Xunit
 
 ''' <summary>
@@ -13,7 +14,7 @@ Imports Xunit
 ''' </summary>
 Public Class RaceTests
     Private Const TrackID As String = "5551234"
-    Private Const NoRecordVoice As Integer = 3, RecordVoice As Integer = 5, Volume As Integer = 70
+    Private Const NoRecordVoice As Integer = 3, Volume As Integer = 70
     ' A 1600 x 1000 track gives a 184 x 115 minimap whose top-left corner is at (1108, 129).
     Private Const MinimapLeft As Integer = 1108, MinimapTop As Integer = 129, CentreX As Integer = 92, CentreY As Integer = 57, Radius As Integer = 40
     Private Const NoRecord As Long = 90000000
@@ -109,23 +110,24 @@ Public Class RaceTests
     End Function
 
     ''' <summary>Each sector time reached espeak-ng in order, with its voice and the volume.</summary>
-    Private Shared Sub CheckSpeech(ByVal sEspeakLog As String, ByVal lStamps As List(Of Long), ByVal bRecords As List(Of Boolean))
+    Private Shared Sub CheckSpeech(ByVal sEspeakLog As String, ByVal lStamps As List(Of Long), ByVal bRecords As List(Of Boolean), ByVal iRecordVoice As Integer)
         Dim sLanguages() As String = StartTests.EspeakLanguages()
-        Dim sCalls() As String = File.ReadAllLines(sEspeakLog).Where(Function(s) s.StartsWith("-v ")).ToArray()
-        Assert.Equal(bRecords.Count, sCalls.Length)
-        For i As Integer = 0 To sCalls.Length - 1
-            Dim tCall As Match = Regex.Match(sCalls(i), "^-v (\S+) -a (\d+) (\d+\.\d\d)$")
-            Assert.True(tCall.Success, sCalls(i))
-            Assert.Equal(sLanguages(If(bRecords(i), RecordVoice, NoRecordVoice)), tCall.Groups(1).Value)
+        Dim sCalls As New Queue(Of String)(File.ReadAllLines(sEspeakLog).Where(Function(s) s.StartsWith("-v ")))
+        For i As Integer = 0 To bRecords.Count - 1
+            If bRecords(i) AndAlso iRecordVoice = -1 Then Continue For
+            Dim tCall As Match = Regex.Match(sCalls.Dequeue(), "^-v (\S+) -a (\d+) (\d+\.\d\d)$")
+            Assert.True(tCall.Success, tCall.Value)
+            Assert.Equal(sLanguages(If(bRecords(i), iRecordVoice, NoRecordVoice)), tCall.Groups(1).Value)
             Assert.Equal(Volume.ToString(), tCall.Groups(2).Value)
             AssertNear(lStamps(i + 1) - lStamps(i), tCall.Groups(3).Value, 60)
         Next
+        Assert.Empty(sCalls)
     End Sub
 
-    Private Shared Sub LayRun(ByVal h As Harness, ByVal iLoggingMode As Integer, ByVal tPath As List(Of Point))
+    Private Shared Sub LayRun(ByVal h As Harness, ByVal iLoggingMode As Integer, ByVal iRecordVoice As Integer, ByVal tPath As List(Of Point))
         Directory.CreateDirectory(h.ToolFile("sectors"))
         File.WriteAllLines(h.ToolFile("config.txt"), {"#borders", "4", "6", "20", "10", "#content", Path.Combine(h.Folder, "content"),
-            "#track", TrackID, "#logging", iLoggingMode.ToString(), "#voice", NoRecordVoice.ToString(), "#record voice", RecordVoice.ToString(), "#volume", Volume.ToString()})
+            "#track", TrackID, "#logging", iLoggingMode.ToString(), "#voice", NoRecordVoice.ToString(), "#record voice", iRecordVoice.ToString(), "#volume", Volume.ToString()})
         File.WriteAllLines(h.ToolFile(Path.Combine("sectors", TrackID & ".txt")), SectorLines().Select(Function(v) String.Join(" ", v)))
         File.WriteAllLines(Path.Combine(h.Folder, "path.txt"), tPath.Select(Function(p) p.X & " " & p.Y))
         Directory.CreateDirectory(Path.Combine(h.Folder, "content", TrackID))
@@ -138,14 +140,20 @@ Public Class RaceTests
         Process.Start("chmod", "+x """ & Path.Combine(h.Folder, "espeak-ng") & """").WaitForExit()
     End Sub
 
-    ''' <summary>Starts the tool, then the game stand-in once the tool is up; returns the log when the tool has ended.</summary>
-    Private Shared Function Race(ByVal h As Harness, Optional ByVal tWhileRacing As Action = Nothing) As String
+    ''' <summary>Starts the tool, then the game stand-in once the tool is up.</summary>
+    Private Shared Function StartRace(ByVal h As Harness) As Process
         Dim iLogs As Integer = If(Directory.Exists(h.ToolFile("logs")), Directory.GetFiles(h.ToolFile("logs")).Length, 0)
         Harness.LeaveFocusNowhere()
         Dim tTool As Process = h.StartTool(h.Folder)
         Assert.True(Harness.WaitFor(Function() Directory.Exists(h.ToolFile("logs")) AndAlso Directory.GetFiles(h.ToolFile("logs")).Length > iLogs, 60))
         Threading.Thread.Sleep(1000)
         h.StartGame(Path.Combine(h.Folder, "path.txt"))
+        Return tTool
+    End Function
+
+    ''' <summary>A race run; returns the log once the tool has ended.</summary>
+    Private Shared Function Race(ByVal h As Harness, Optional ByVal tWhileRacing As Action = Nothing) As String
+        Dim tTool As Process = StartRace(h)
         If tWhileRacing IsNot Nothing Then tWhileRacing()
         Assert.True(tTool.WaitForExit(90000), "the tool did not end when the clock stopped")
         Return File.ReadAllText(Directory.GetFiles(h.ToolFile("logs")).OrderBy(Function(s) File.GetLastWriteTime(s)).Last())
@@ -168,7 +176,7 @@ Public Class RaceTests
             ' First run: no records yet, so each sector of lap 1 sets one; lap 2 is faster in
             ' sectors 1 and 3 only.
             Dim tPath As List(Of Point) = DrivePath(6, 6, 6, 7, 5, 8)
-            LayRun(h, 1, tPath)
+            LayRun(h, 1, 5, tPath)
             Dim sWindows As String = ""
             Dim sLog As String = Race(h, Sub() Harness.WaitFor(Function()
                                                                    sWindows = WindowTree()
@@ -185,7 +193,7 @@ Public Class RaceTests
             Dim lBests() As Long = {NoRecord, NoRecord, NoRecord}
             Dim bRecords As List(Of Boolean) = CheckCrossingLines(sLog, lStamps, lBests)
             Assert.Equal({True, True, True, True, False, True}, bRecords)
-            CheckSpeech(Path.Combine(h.Folder, "espeak.log"), lStamps, bRecords)
+            CheckSpeech(Path.Combine(h.Folder, "espeak.log"), lStamps, bRecords, 5)
             Dim lSaved() As Long = Records(h)
             Assert.Equal(3, lSaved.Length)
             For i As Integer = 0 To 2
@@ -193,11 +201,12 @@ Public Class RaceTests
             Next
             Assert.True(File.Exists(h.ToolFile(Path.Combine("cropdata", "arrGameStateRacingTimeCharDotOffsetX.txt"))))
 
-            ' Second run, in logging mode 2, compared with the saved records: a record in
-            ' sector 1, slower in sectors 2 and 3, then records in sectors 2 and 3.
+            ' Second run, in logging mode 2 with no record voice, compared with the saved
+            ' records: a record in sector 1, slower in sectors 2 and 3, then records in 2 and 3.
             tPath = DrivePath(8, 5, 6, 6, 7, 9)
-            LayRun(h, 2, tPath)
+            LayRun(h, 2, -1, tPath)
             sLog = Race(h)
+            Assert.Contains("15) Loading Crop Data...", sLog)
             For i As Integer = 0 To 2
                 Assert.Contains("- Sector 0" & (i + 1) & ": " & (lSaved(i) / 10000).ToString("0.0000", Globalization.CultureInfo.InvariantCulture), sLog)
             Next
@@ -205,6 +214,7 @@ Public Class RaceTests
             lBests = lSaved
             bRecords = CheckCrossingLines(sLog, lStamps, lBests)
             Assert.Equal({True, False, False, False, True, True}, bRecords)
+            CheckSpeech(Path.Combine(h.Folder, "espeak.log"), lStamps, bRecords, -1)
             Dim lSecondSaved() As Long = Records(h)
             For i As Integer = 0 To 2
                 Assert.InRange(lSecondSaved(i), lBests(i) - 3, lBests(i) + 3)
@@ -217,6 +227,26 @@ Public Class RaceTests
             Assert.Contains(sImages, Function(s) s.EndsWith(" after  cropTenth at Gameframe " & sClockStopped & ".png"))
             Assert.Contains(sImages, Function(s) s.EndsWith(" last imgCropTimeArea.png"))
             Assert.Contains(sImages, Function(s) s.EndsWith(" Tenth at Gameframe " & ((tPath.Count - 1) * 6).ToString() & ".png"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SpaceOnTheSectorDataListSavesAScreenshotInLoggingMode2()
+        Using h As New Harness()
+            LayRun(h, 2, 5, DrivePath(6, 6, 6))
+            StartRace(h)
+            Assert.True(Harness.WaitFor(Function() Regex.IsMatch(WindowTree(), "x\d+\+21\+319 "), 20))
+            ' Before the race: the overlay raised over the game, a click on the data list, Space.
+            Process.Start("xdotool", "search --name ""^UR2D Sector Tool$"" windowraise mousemove 100 350 click 1 windowfocus sleep 0.3 key space").WaitForExit()
+            Dim sShots() As String = {}
+            Assert.True(Harness.WaitFor(Function()
+                                            sShots = Directory.GetFiles(Path.Combine(h.Folder, "tool"), "logs* screenshot.png")
+                                            Return sShots.Length = 1
+                                        End Function, 10))
+            Threading.Thread.Sleep(2000)
+            Using tShot As New Bitmap(sShots(0))
+                Assert.Equal(Screen.PrimaryScreen.Bounds.Size, tShot.Size)
+            End Using
         End Using
     End Sub
 End Class

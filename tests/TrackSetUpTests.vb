@@ -1,0 +1,48 @@
+Imports System.Drawing
+Imports System.IO
+Imports System.Linq
+Imports System.Windows.Forms
+Imports UR2D_Screen_Grab
+Imports Xunit
+
+''' <summary>
+''' Track set-up branches that the race runs do not reach, run on Form1 in this process as the
+''' tool runs it: tests/run starts the test runner from the tests' folder, so the tool's files
+''' lie there (Application.StartupPath), and the overlay itself is the window in front.
+''' </summary>
+Public Class TrackSetUpTests
+    Private Shared Function ShownRows(ByVal sRecords() As String) As String()
+        Dim sFiles As String = Path.Combine(Application.StartupPath, Harness.ToolFiles)
+        If Directory.Exists(sFiles) Then Directory.Delete(sFiles, True)
+        Directory.CreateDirectory(Path.Combine(sFiles, "sectors"))
+        Directory.CreateDirectory(Path.Combine(sFiles, "records", "sectors"))
+        Directory.CreateDirectory(Path.Combine(sFiles, "content", "77"))
+        Using tTrack As New Bitmap(1600, 1000)
+            tTrack.Save(Path.Combine(sFiles, "content", "77", "track.png"))
+        End Using
+        File.WriteAllLines(Path.Combine(sFiles, "config.txt"), {"#", "8", "8", "31", "8", "#", Path.Combine(sFiles, "content"), "#", "77", "#", "1", "#", "2", "#", "1", "#", "80"})
+        File.WriteAllLines(Path.Combine(sFiles, "sectors", "77.txt"), {"100 100 200 200", "300 300 400 300", "500 500 500 600"})
+        File.WriteAllLines(Path.Combine(sFiles, "records", "sectors", "77.txt"), sRecords)
+        Harness.PointAtScreenCentre()
+        Using tForm As New Form1()
+            tForm.Show()
+            Dim tRecords As ListBox = CType(tForm.Controls("ListBoxSectorRecords"), ListBox)
+            Dim tData As ListBox = CType(tForm.Controls("ListBoxSectorData"), ListBox)
+            Dim tEnd As DateTime = DateTime.Now.AddSeconds(20)
+            While tData.Items.Count < 4 AndAlso DateTime.Now < tEnd
+                Application.DoEvents()
+            End While
+            ' The overlay in front is no game window, so both lists stay hidden.
+            Assert.False(tRecords.Visible)
+            Assert.False(tData.Visible)
+            Assert.Equal({"Lap S_ Sec_1-S_ Sec_S_ +-ToPB   ..", "--- 01 --.--- -.---", "--- 02 --.--- -.---", "--- 03 --.--- -.---"}, tData.Items.Cast(Of String)().ToArray())
+            Return tRecords.Items.Cast(Of String)().ToArray()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub RecordsShowDashesForASectorWithoutATimeAndASumOnlyWhenEverySectorHasOne()
+        Assert.Equal({"S PB:", "1 1.7028", "2 -.---", "3 1.5120", "Sum = --.---"}, ShownRows({"17028", "90000000", "15120"}))
+        Assert.Equal({"S PB:", "1 1.7028", "2 2.0063", "3 1.5120", "Sum = 5.2211"}, ShownRows({"17028", "20063", "15120"}))
+    End Sub
+End Class
