@@ -48,20 +48,19 @@ Public NotInheritable Class Harness
         Return tProcess
     End Function
 
-    ''' <summary>Puts the pointer where no window is, and the keyboard focus back to following it.</summary>
-    Public Shared Sub LeaveFocusNowhere()
+    ''' <summary>
+    ''' Puts the pointer at a screen position, with the keyboard focus following it: the window
+    ''' there is the one in front. The bottom-right corner is beyond the overlay, where no window is.
+    ''' </summary>
+    Public Shared Sub PointAt(ByVal x As Integer, ByVal y As Integer)
         Dim hDisplay As IntPtr = XOpenDisplay(IntPtr.Zero)
-        XWarpPointer(hDisplay, IntPtr.Zero, XDefaultRootWindow(hDisplay), 0, 0, 0, 0, Screen.PrimaryScreen.Bounds.Width - 1, Screen.PrimaryScreen.Bounds.Height - 1)
+        XWarpPointer(hDisplay, IntPtr.Zero, XDefaultRootWindow(hDisplay), 0, 0, 0, 0, x, y)
         XSetInputFocus(hDisplay, New IntPtr(1), 0, IntPtr.Zero)
         XCloseDisplay(hDisplay)
     End Sub
 
-    ''' <summary>Puts the pointer on the screen's centre, over the overlay, with the focus following it.</summary>
-    Public Shared Sub PointAtScreenCentre()
-        Dim hDisplay As IntPtr = XOpenDisplay(IntPtr.Zero)
-        XWarpPointer(hDisplay, IntPtr.Zero, XDefaultRootWindow(hDisplay), 0, 0, 0, 0, Screen.PrimaryScreen.Bounds.Width \ 2, Screen.PrimaryScreen.Bounds.Height \ 2)
-        XSetInputFocus(hDisplay, New IntPtr(1), 0, IntPtr.Zero)
-        XCloseDisplay(hDisplay)
+    Public Shared Sub PointAtNoWindow()
+        PointAt(Screen.PrimaryScreen.Bounds.Width - 1, Screen.PrimaryScreen.Bounds.Height - 1)
     End Sub
 
     Public Shared Function WaitFor(ByVal tCondition As Func(Of Boolean), ByVal iSeconds As Integer) As Boolean

@@ -143,7 +143,7 @@ Public Class RaceTests
     ''' <summary>Starts the tool, then the game stand-in once the tool is up.</summary>
     Private Shared Function StartRace(ByVal h As Harness) As Process
         Dim iLogs As Integer = If(Directory.Exists(h.ToolFile("logs")), Directory.GetFiles(h.ToolFile("logs")).Length, 0)
-        Harness.LeaveFocusNowhere()
+        Harness.PointAtNoWindow()
         Dim tTool As Process = h.StartTool(h.Folder)
         Assert.True(Harness.WaitFor(Function() Directory.Exists(h.ToolFile("logs")) AndAlso Directory.GetFiles(h.ToolFile("logs")).Length > iLogs, 60))
         Threading.Thread.Sleep(1000)

@@ -22,7 +22,7 @@ Public Class StartTests
     <Fact>
     Public Sub FirstStartWritesReadmeConfigAndLogAndKeepsPollingWithTheRecordsListShown()
         Using h As New Harness()
-            Harness.LeaveFocusNowhere()
+            Harness.PointAtNoWindow()
             Dim tTool As Process = h.StartTool()
             Assert.True(Harness.WaitFor(Function() Directory.Exists(h.ToolFile("logs")) AndAlso File.Exists(h.ToolFile("config.txt")), 60))
             Thread.Sleep(5000)

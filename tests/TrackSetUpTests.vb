@@ -23,7 +23,7 @@ Public Class TrackSetUpTests
         File.WriteAllLines(Path.Combine(sFiles, "config.txt"), {"#", "8", "8", "31", "8", "#", Path.Combine(sFiles, "content"), "#", "77", "#", "1", "#", "2", "#", "1", "#", "80"})
         File.WriteAllLines(Path.Combine(sFiles, "sectors", "77.txt"), {"100 100 200 200", "300 300 400 300", "500 500 500 600"})
         File.WriteAllLines(Path.Combine(sFiles, "records", "sectors", "77.txt"), sRecords)
-        Harness.PointAtScreenCentre()
+        Harness.PointAt(Screen.PrimaryScreen.Bounds.Width \ 2, Screen.PrimaryScreen.Bounds.Height \ 2)
         Using tForm As New Form1()
             tForm.Show()
             Dim tRecords As ListBox = CType(tForm.Controls("ListBoxSectorRecords"), ListBox)
