@@ -12,6 +12,7 @@ Imports Xunit
 ''' </summary>
 Public Class TrackSetUpTests
     Private Shared Function ShownRows(ByVal sRecords() As String) As String()
+        Dim sRows() As String
         Dim sFiles As String = Path.Combine(Application.StartupPath, Harness.ToolFiles)
         If Directory.Exists(sFiles) Then Directory.Delete(sFiles, True)
         Directory.CreateDirectory(Path.Combine(sFiles, "sectors"))
@@ -36,8 +37,11 @@ Public Class TrackSetUpTests
             Assert.False(tRecords.Visible)
             Assert.False(tData.Visible)
             Assert.Equal({"Lap S_ Sec_1-S_ Sec_S_ +-ToPB   ..", "--- 01 --.--- -.---", "--- 02 --.--- -.---", "--- 03 --.--- -.---"}, tData.Items.Cast(Of String)().ToArray())
-            Return tRecords.Items.Cast(Of String)().ToArray()
+            sRows = tRecords.Items.Cast(Of String)().ToArray()
         End Using
+        ' Lets the window's destruction reach the X server, so that no overlay is left on screen.
+        Application.DoEvents()
+        Return sRows
     End Function
 
     <Fact>
