@@ -4,10 +4,8 @@
  * id; a device context is the handle of its window. Mono maps user32 and gdi32 to this
  * library through the dllmap entries of the exe's .config. */
 #include <X11/Xlib.h>
-#include <X11/Xatom.h>
 #include <X11/Xutil.h>
 #include <stdint.h>
-#include <stdlib.h>
 
 typedef struct { int32_t left, top, right, bottom; } RECT;
 
