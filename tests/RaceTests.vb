@@ -44,7 +44,7 @@ Public Class RaceTests
     Private Shared Function SectorLines() As Integer()()
         Return {0, 120, 240}.Select(Function(iDegrees) {30, 50}.SelectMany(Function(r) {
             CInt(Math.Round((CentreX + r * Math.Cos(iDegrees * Math.PI / 180)) * 1600 / 184)),
-            CInt(Math.Round((CentreY + r * Math.Sin(iDegrees * Math.PI / 180)) * 1000 / 115))}).ToArray()).Select(Function(v) New Integer() {v(0), v(1), v(2), v(3)}).ToArray()
+            CInt(Math.Round((CentreY + r * Math.Sin(iDegrees * Math.PI / 180)) * 1000 / 115))}).ToArray()).ToArray()
     End Function
 
     ''' <summary>
