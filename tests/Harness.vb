@@ -48,6 +48,16 @@ Public NotInheritable Class Harness
         Return tProcess
     End Function
 
+    ''' <summary>Runs a command to its end and returns what it printed.</summary>
+    Public Shared Function Run(ByVal sFile As String, ByVal sArguments As String) As String
+        Dim tInfo As New ProcessStartInfo(sFile, sArguments) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Using tProcess As Process = Process.Start(tInfo)
+            Dim sOutput As String = tProcess.StandardOutput.ReadToEnd()
+            tProcess.WaitForExit()
+            Return sOutput
+        End Using
+    End Function
+
     ''' <summary>
     ''' Puts the pointer at a screen position, with the keyboard focus following it: the window
     ''' there is the one in front. The bottom-right corner is beyond the overlay, where no window is.

@@ -137,7 +137,7 @@ Public Class RaceTests
         File.WriteAllText(Path.Combine(h.Folder, "espeak.log"), "")
         Dim sEspeak As String = Environment.GetEnvironmentVariable("PATH").Split(":"c).Select(Function(d) Path.Combine(d, "espeak-ng")).First(AddressOf File.Exists)
         File.WriteAllText(Path.Combine(h.Folder, "espeak-ng"), "#!/bin/sh" & vbLf & "echo ""$*"" >> '" & Path.Combine(h.Folder, "espeak.log") & "'" & vbLf & "exec '" & sEspeak & "' ""$@""" & vbLf)
-        Process.Start("chmod", "+x """ & Path.Combine(h.Folder, "espeak-ng") & """").WaitForExit()
+        Harness.Run("chmod", "+x """ & Path.Combine(h.Folder, "espeak-ng") & """")
     End Sub
 
     ''' <summary>Starts the tool, then the game stand-in once the tool is up.</summary>
@@ -160,10 +160,7 @@ Public Class RaceTests
     End Function
 
     Private Shared Function WindowTree() As String
-        Dim tInfo As New ProcessStartInfo("xwininfo", "-root -tree") With {.UseShellExecute = False, .RedirectStandardOutput = True}
-        Using tProcess As Process = Process.Start(tInfo)
-            Return tProcess.StandardOutput.ReadToEnd()
-        End Using
+        Return Harness.Run("xwininfo", "-root -tree")
     End Function
 
     Private Shared Function Records(ByVal h As Harness) As Long()
@@ -237,7 +234,7 @@ Public Class RaceTests
             StartRace(h)
             Assert.True(Harness.WaitFor(Function() Regex.IsMatch(WindowTree(), "x\d+\+21\+319 "), 20))
             ' Before the race: the overlay raised over the game, a click on the data list, Space.
-            Process.Start("xdotool", "search --name ""^UR2D Sector Tool$"" windowraise mousemove 100 350 click 1 windowfocus sleep 0.3 key space").WaitForExit()
+            Harness.Run("xdotool", "search --name ""^UR2D Sector Tool$"" windowraise mousemove 100 350 click 1 windowfocus sleep 0.3 key space")
             Dim sShots() As String = {}
             Assert.True(Harness.WaitFor(Function()
                                             sShots = Directory.GetFiles(Path.Combine(h.Folder, "tool"), "logs* screenshot.png")

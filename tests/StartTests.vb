@@ -8,10 +8,7 @@ Imports Xunit
 Public Class StartTests
     ''' <summary>The columns of espeak-ng's voice list, one array per voice.</summary>
     Private Shared Function EspeakVoiceRows() As String()()
-        Dim tInfo As New ProcessStartInfo("espeak-ng", "--voices") With {.UseShellExecute = False, .RedirectStandardOutput = True}
-        Using tProcess As Process = Process.Start(tInfo)
-            Return tProcess.StandardOutput.ReadToEnd().Split(ControlChars.Lf).Skip(1).Where(Function(s) s.Trim() <> "").Select(Function(s) s.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)).ToArray()
-        End Using
+        Return Harness.Run("espeak-ng", "--voices").Split(ControlChars.Lf).Skip(1).Where(Function(s) s.Trim() <> "").Select(Function(s) s.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)).ToArray()
     End Function
 
     ''' <summary>The language each voice ID stands for, as espeak-ng -v takes it.</summary>
