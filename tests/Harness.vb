@@ -48,6 +48,14 @@ Public NotInheritable Class Harness
         Return tProcess
     End Function
 
+    ''' <summary>A blank 1600 x 1000 track.png in CONTENT/TRACKID, whose size gives a 184 x 115 minimap.</summary>
+    Public Shared Sub LayTrack(ByVal sContentFolder As String, ByVal sTrackID As String)
+        Directory.CreateDirectory(Path.Combine(sContentFolder, sTrackID))
+        Using tTrack As New Bitmap(1600, 1000)
+            tTrack.Save(Path.Combine(sContentFolder, sTrackID, "track.png"), Imaging.ImageFormat.Png)
+        End Using
+    End Sub
+
     ''' <summary>Runs a command to its end and returns what it printed.</summary>
     Public Shared Function Run(ByVal sFile As String, ByVal sArguments As String) As String
         Dim tInfo As New ProcessStartInfo(sFile, sArguments) With {.UseShellExecute = False, .RedirectStandardOutput = True}

@@ -1,6 +1,5 @@
 Imports System.Collections.Generic
 Imports System.Drawing
-Imports System.Drawing.Imaging
 Imports System.IO
 Imports System.Linq
 Imports System.Text.RegularExpressions
@@ -130,10 +129,7 @@ Public Class RaceTests
             "#track", TrackID, "#logging", iLoggingMode.ToString(), "#voice", NoRecordVoice.ToString(), "#record voice", iRecordVoice.ToString(), "#volume", Volume.ToString()})
         File.WriteAllLines(h.ToolFile(Path.Combine("sectors", TrackID & ".txt")), SectorLines().Select(Function(v) String.Join(" ", v)))
         File.WriteAllLines(Path.Combine(h.Folder, "path.txt"), tPath.Select(Function(p) p.X & " " & p.Y))
-        Directory.CreateDirectory(Path.Combine(h.Folder, "content", TrackID))
-        Using tTrack As New Bitmap(1600, 1000)
-            tTrack.Save(Path.Combine(h.Folder, "content", TrackID, "track.png"), ImageFormat.Png)
-        End Using
+        Harness.LayTrack(Path.Combine(h.Folder, "content"), TrackID)
         File.WriteAllText(Path.Combine(h.Folder, "espeak.log"), "")
         Dim sEspeak As String = Environment.GetEnvironmentVariable("PATH").Split(":"c).Select(Function(d) Path.Combine(d, "espeak-ng")).First(AddressOf File.Exists)
         File.WriteAllText(Path.Combine(h.Folder, "espeak-ng"), "#!/bin/sh" & vbLf & "echo ""$*"" >> '" & Path.Combine(h.Folder, "espeak.log") & "'" & vbLf & "exec '" & sEspeak & "' ""$@""" & vbLf)

@@ -17,10 +17,7 @@ Public Class TrackSetUpTests
         If Directory.Exists(sFiles) Then Directory.Delete(sFiles, True)
         Directory.CreateDirectory(Path.Combine(sFiles, "sectors"))
         Directory.CreateDirectory(Path.Combine(sFiles, "records", "sectors"))
-        Directory.CreateDirectory(Path.Combine(sFiles, "content", "77"))
-        Using tTrack As New Bitmap(1600, 1000)
-            tTrack.Save(Path.Combine(sFiles, "content", "77", "track.png"))
-        End Using
+        Harness.LayTrack(Path.Combine(sFiles, "content"), "77")
         File.WriteAllLines(Path.Combine(sFiles, "config.txt"), {"#", "8", "8", "31", "8", "#", Path.Combine(sFiles, "content"), "#", "77", "#", "1", "#", "2", "#", "1", "#", "80"})
         File.WriteAllLines(Path.Combine(sFiles, "sectors", "77.txt"), {"100 100 200 200", "300 300 400 300", "500 500 500 600"})
         File.WriteAllLines(Path.Combine(sFiles, "records", "sectors", "77.txt"), sRecords)
