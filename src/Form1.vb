@@ -873,11 +873,13 @@ Public Class Form1
                                     ' Each seed gets fresh marks, since a failed fill leaves
                                     ' partial marks behind.
                                     ReDim pixelsRedCircle(iRedCircleUpdateCropWidth, iRedCircleUpdateCropWidth)
+                                    ' Cleared first, since a seed at the minimap edge in the
+                                    ' first search may have raised it.
+                                    bErrorInFunctionRedCircleClosedOutOfBounds = False
                                     Dim bPixel As Boolean = RedCircleClosed(k, k2, pixelsRedCircle, imgCropRedCircleArea)
 
                                     ' This is checked before bPixel, so a fill that touched
-                                    ' the crop edge closes the tool even when it reported a
-                                    ' closed area.
+                                    ' the crop edge closes the tool with the bounds message.
                                     If bErrorInFunctionRedCircleClosedOutOfBounds Then
                                         TLog2("iX=" & k.ToString & " iY=" & k2.ToString)
                                         TLog2("Error: Red circle cropping area too small - please expand the area by at least 2x2 pixels!")
@@ -1640,11 +1642,12 @@ Public Class Form1
         For dX = -1 To 1
             For dY = -1 To 1
                 ' The red area and its rim must lie inside the bitmap. A neighbour outside
-                ' only raises bErrorInFunctionRedCircleClosedOutOfBounds, which the caller
-                ' checks after the call returns.
-                If x + dX < 0 Or x + dX > iWidth Or y + dY < 0 Or y + dY > iHeight Then
+                ' raises bErrorInFunctionRedCircleClosedOutOfBounds, which the caller checks
+                ' after the call returns, and the area counts as not closed.
+                If x + dX < 0 Or x + dX >= iWidth Or y + dY < 0 Or y + dY >= iHeight Then
                     TLog2("Error: Bounds: " & x.ToString & " " & dX.ToString & " " & y.ToString & " " & dY.ToString)
                     bErrorInFunctionRedCircleClosedOutOfBounds = True
+                    Return False
                 End If
                 ' Pixels already marked red or rim are skipped. This visits each red pixel
                 ' once and limits the recursion depth to the size of the red area.

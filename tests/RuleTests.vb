@@ -46,6 +46,22 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub RedCircleClosedRejectsAnAreaThatReachesTheBitmapEdgeAndRaisesTheBoundsFlag()
+        ' A red pixel at column 0 and one at the last column, each closed by black inside the bitmap.
+        For Each x As Short In {0S, 4S}
+            Dim tImage As New Bitmap(5, 5)
+            Using tGraphics As Graphics = Graphics.FromImage(tImage)
+                tGraphics.Clear(Color.Black)
+            End Using
+            tImage.SetPixel(x, 2, Color.Red)
+            Dim iMarks(5, 5) As UShort
+            tForm.bErrorInFunctionRedCircleClosedOutOfBounds = False
+            Assert.False(tForm.RedCircleClosed(x, 2, iMarks, tImage))
+            Assert.True(tForm.bErrorInFunctionRedCircleClosedOutOfBounds)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub GameFramesFormatAsMinutesSecondsAndHundredthsInEachType()
         Assert.Equal("1:15.50", tForm.getTimeStringByGameFrame(4530, 1))
         Assert.Equal("1.15.50", tForm.getTimeStringByGameFrame(4530, 2))
