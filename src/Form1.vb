@@ -700,12 +700,12 @@ Public Class Form1
             End If
 
             ' The racing state is recognised when window pixel (701, 82) has RGB 193, 211,
-            ' 255.
+            ' 255, once the sector lines the tracking loop tests are loaded.
             If Not bGameStateRacingIndicatorFound Then
                 'Autodetect Racing Game State
                 cCropGameStateRacingIndicatorPixel = getPixelOfWindow(frgndWindow1, 701, 82)
 
-                If cCropGameStateRacingIndicatorPixel.R = 193 And cCropGameStateRacingIndicatorPixel.G = 211 And cCropGameStateRacingIndicatorPixel.B = 255 Then
+                If cCropGameStateRacingIndicatorPixel.R = 193 And cCropGameStateRacingIndicatorPixel.G = 211 And cCropGameStateRacingIndicatorPixel.B = 255 And bSectorsLoaded Then
                     Dim bTrack2 As Boolean = True
                     Dim bTest As Boolean = False
                     ' Busy-waits on the UI thread, with no timeout, until the pixel at &H353,
@@ -1368,8 +1368,9 @@ Public Class Form1
                 ' The records file has one line per sector in 1/10000 s, with 9*10^7 meaning
                 ' none. Its line count sets the length of lSectorTimeFastest, while the
                 ' display and save loops use tSectorLine.Count. Both files must therefore list
-                ' the same number of sectors.
-                If bTrackDetected And Not (bSectorRecordsLoaded) Then
+                ' the same number of sectors, and the records wait until the sector lines are
+                ' loaded.
+                If bTrackDetected And bSectorsLoaded And Not (bSectorRecordsLoaded) Then
                     If System.IO.File.Exists(sFileNameSectorRecords) Then
                         Dim tSRSectorRecords As StreamReader = My.Computer.FileSystem.OpenTextFileReader(sFileNameSectorRecords)
 

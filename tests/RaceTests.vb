@@ -224,6 +224,19 @@ Public Class RaceTests
     End Sub
 
     <Fact>
+    Public Sub WithoutSectorLinesTheToolWaitsThroughTheRaceForThem()
+        Using h As New Harness()
+            LayRun(h, 1, 5, DrivePath(6, 6, 6))
+            File.Delete(h.ToolFile(Path.Combine("sectors", TrackID & ".txt")))
+            Dim tTool As Process = StartRace(h)
+            Assert.True(Harness.WaitFor(Function() WindowTree().Contains("""Ultimate Racing 2D 2"""), 20))
+            Assert.True(Harness.WaitFor(Function() Not WindowTree().Contains("""Ultimate Racing 2D 2"""), 60))
+            Assert.False(tTool.HasExited)
+            Assert.False(File.Exists(h.ToolFile(Path.Combine("records", "sectors", TrackID & ".txt"))))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SpaceOnTheSectorDataListSavesAScreenshotInLoggingMode2()
         Using h As New Harness()
             LayRun(h, 2, 5, DrivePath(6, 6, 6))
