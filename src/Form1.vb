@@ -359,7 +359,7 @@ Public Class Form1
         Dim bTestDoNewTests As Boolean = True
 
         Dim oTTS = CreateObject("SAPI.spvoice")
-        oTTS.voice = oTTS.getvoices.item(1)
+        If oTTS.getvoices.count > 1 Then oTTS.voice = oTTS.getvoices.item(1)
         Dim bTTS As Boolean = False
         ' Runs before config.txt is read, so the log file is opened according to the default
         ' iLoggingMode of 1, not the configured value.
@@ -461,11 +461,15 @@ Public Class Form1
                 End Try
             Next j
             ' The fallback applies only when voice 1 or 2 exists and fails; with fewer voices
-            ' the IDs keep their start value 0. The file above always lists 2 and 1, whatever
-            ' the probe found.
+            ' the IDs keep their start value 0.
             If iTTSVoiceIDSectorNoPB = -1 Then iTTSVoiceIDSectorNoPB = iTTSVoiceIDBackup
             If iTTSVoiceIDSectorPB = -1 Then iTTSVoiceIDSectorPB = iTTSVoiceIDBackup
             tSW.Close()
+            ' The two voice lines were written before the probe, so they now get the IDs it found.
+            Dim sConfigLines() As String = File.ReadAllLines(Application.StartupPath & "\UR2D 2 Sector Tool files\config.txt")
+            sConfigLines(12) = iTTSVoiceIDSectorNoPB.ToString
+            sConfigLines(14) = iTTSVoiceIDSectorPB.ToString
+            File.WriteAllLines(Application.StartupPath & "\UR2D 2 Sector Tool files\config.txt", sConfigLines)
 
             ' Same values as the file just written, so the first run behaves as if config.txt
             ' had been read.

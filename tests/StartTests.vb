@@ -42,4 +42,20 @@ Public Class StartTests
             Assert.Contains(Enumerable.Range(0, 40).Select(Function(x) tList.GetPixel(x, 12)), Function(c) c.R > 128 AndAlso c.G > 128 AndAlso c.B < 100)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub FirstStartWithOneVoiceStartsAndNamesThatVoiceForBothAnnouncements()
+        Using h As New Harness()
+            ' An espeak-ng whose voice list holds one voice.
+            File.WriteAllText(Path.Combine(h.Folder, "espeak-ng"), "#!/bin/sh" & vbLf & "echo 'Pty Language Age/Gender VoiceName File Other Languages'" & vbLf & "echo ' 5  en  --/M  English  gmw/en'" & vbLf)
+            Harness.Run("chmod", "+x """ & Path.Combine(h.Folder, "espeak-ng") & """")
+            Harness.PointAtNoWindow()
+            Dim tTool As Process = h.StartTool(h.Folder)
+            Assert.True(Harness.WaitFor(Function() tTool.HasExited OrElse File.Exists(h.ToolFile("config.txt")), 60))
+            Thread.Sleep(3000)
+            Assert.False(tTool.HasExited)
+            Dim sConfig() As String = File.ReadAllLines(h.ToolFile("config.txt"))
+            Assert.Equal({"0", "0", "80", "0: English"}, {sConfig(12), sConfig(14), sConfig(16), sConfig(18)})
+        End Using
+    End Sub
 End Class
