@@ -983,7 +983,7 @@ Public Class Form1
                             End If
                         Next
 
-                        If Not bRedCircleDetected Then
+                        If Not bCircleUpdated Then
                             Dim bClosing As Boolean = True
                             TLog2("24) Red circle not found: probably due to escape key hit! Tool closing...")
                             ToolClosing()
