@@ -293,8 +293,10 @@ Public Class Form1
             ' make the screen shot
             curGraphics.CopyFromScreen(bounds.Location, New Point(0, 0), bounds.Size)
             If iLoggingMode >= 2 Then
-                screenshot.Save("logs" & CStr(System.DateTime.Now.Ticks) & " screenshot.png")
+                screenshot.Save("UR2D 2 Sector Tool files\logs\" & CStr(System.DateTime.Now.Ticks) & " screenshot.png")
             End If
+            curGraphics.Dispose()
+            screenshot.Dispose()
         End If
     End Sub
 

@@ -246,9 +246,11 @@ Public Class RaceTests
             Harness.Run("xdotool", "search --name ""^UR2D Sector Tool$"" windowraise mousemove 100 350 click 1 windowfocus sleep 0.3 key space")
             Dim sShots() As String = {}
             Assert.True(Harness.WaitFor(Function()
-                                            sShots = Directory.GetFiles(Path.Combine(h.Folder, "tool"), "logs* screenshot.png")
+                                            sShots = Directory.GetFiles(Path.Combine(h.Folder, "tool"), "* screenshot.png")
                                             Return sShots.Length = 1
                                         End Function, 10))
+            ' Named into the logs folder like the tool's other images (on Linux a name with backslashes).
+            Assert.StartsWith("UR2D 2 Sector Tool files\logs\", sShots(0).Substring(Path.Combine(h.Folder, "tool").Length + 1))
             Threading.Thread.Sleep(2000)
             Using tShot As New Bitmap(sShots(0))
                 Assert.Equal(Screen.PrimaryScreen.Bounds.Size, tShot.Size)
