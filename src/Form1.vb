@@ -2008,6 +2008,9 @@ Public Class Form1
 
     Private Sub Form1_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
         TLog2("STEP 24) Form1_FormClosed")
+        If iLoggingMode >= 1 Then
+            fLog.Close()
+        End If
     End Sub
 
     Public Class User32
