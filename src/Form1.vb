@@ -45,14 +45,14 @@ Public Class Form1
     ''' </summary>
     Public hwndRacing As IntPtr = IntPtr.Zero
     Public bWindowHasBeenResized As Boolean
-    Private Const iScreenBigWidth As Integer = &H540, iScreenBigHeight As Integer = &H2F4, iScreenDefaultWidth As Integer = &H480, iScreenDefaultHeight As Integer = &H288, iTaskBarHeight As Integer = &H5F
+    Private Const iScreenBigWidth As Integer = 1344, iScreenBigHeight As Integer = 756, iScreenDefaultWidth As Integer = 1152, iScreenDefaultHeight As Integer = 648, iTaskBarHeight As Integer = 95
     ''' <summary>
     ''' The client size the game window is resized to; the outer size adds the configured
     ''' borders.
     ''' </summary>
     Public iScreenCustomWidth As Integer = iScreenBigWidth, iScreenCustomHeight As Integer = iScreenBigHeight
     Public bLandenoWidth As Boolean = False
-    Private Const iScreenLandenoWidth As Integer = &H780, iScreenLandenoHeight As Integer = &H4B0, iScreenRenvevikWidth As Integer = &H640, iScreenRenvevikHeight As Integer = &H384
+    Private Const iScreenLandenoWidth As Integer = 1920, iScreenLandenoHeight As Integer = 1200, iScreenRenvevikWidth As Integer = 1600, iScreenRenvevikHeight As Integer = 900
     Public iGameScreenWidth As Short
     Public iGameScreenHeight As Short
     Public iRacingWindowLeft As Short
@@ -134,7 +134,7 @@ Public Class Form1
     ''' Last column tried in the dot search. It must stay below the 75-column time crop and at
     ''' most 127 for the SByte offset.
     ''' </summary>
-    Private Const iGameStateRacingTimeCharDotOffsetMaxXMax As Byte = &H48
+    Private Const iGameStateRacingTimeCharDotOffsetMaxXMax As Byte = 72
     Public iCropTimeAreaStartX As Short = 815
     Public iCropTimeAreaStartY As Short = 82
     Public iCropTimeAreaHeight As Byte = 16
@@ -142,7 +142,7 @@ Public Class Form1
     ''' <summary>
     ''' 75 x 16 screen crop of the race clock, starting at iCropTimeAreaStartX and Y.
     ''' </summary>
-    Public imgCropTimeArea As New Bitmap(&H4B, iCropTimeAreaHeight)
+    Public imgCropTimeArea As New Bitmap(75, iCropTimeAreaHeight)
     Public grCropTimeArea As Drawing.Graphics = Drawing.Graphics.FromImage(imgCropTimeArea)
     Public iGameStateRacingTimeTenthIndicatorPixelOffsetX As Byte
     Public iGameStateRacingTimeTenthIndicatorPixelOffsetY As Byte
@@ -714,10 +714,10 @@ Public Class Form1
                 If cCropGameStateRacingIndicatorPixel.R = 193 And cCropGameStateRacingIndicatorPixel.G = 211 And cCropGameStateRacingIndicatorPixel.B = 255 And bSectorsLoaded Then
                     Dim bTrack2 As Boolean = True
                     Dim bTest As Boolean = False
-                    ' Busy-waits on the UI thread, with no timeout, until the pixel at &H353,
-                    ' &H56 leaves that colour.
+                    ' Busy-waits on the UI thread, with no timeout, until the pixel at 851,
+                    ' 86 leaves that colour.
                     Do
-                        cCropTimeAreaPixel = getPixelOfWindow(hwndRacing, &H353, &H56)
+                        cCropTimeAreaPixel = getPixelOfWindow(hwndRacing, 851, 86)
                         If cCropTimeAreaPixel.R = 193 And cCropTimeAreaPixel.G = 211 And cCropTimeAreaPixel.B = 255 Then
                         Else
                             bTest = True
@@ -1164,7 +1164,7 @@ Public Class Form1
                                             If lSectorRecordTimeDiffBall < 0 Then
                                                 sTTS = "-"
                                             End If
-                                            If Math.Abs(lSectorRecordTimeDiffBall) > &H2710 Then
+                                            If Math.Abs(lSectorRecordTimeDiffBall) > 10000 Then
                                                 sTTS = sTTS & lSectorRecordTimeDiffBall.ToString(sSectorTimeDisplayFormat)
                                             Else
                                                 sTTS = sTTS & Strings.Right(lSectorRecordTimeDiffBall.ToString(sSectorTimeDisplayFormat), 2)
@@ -1291,10 +1291,10 @@ Public Class Form1
                             iMinimapWidth = Math.Round((175 + 105 * (iTrackWidth - 1812) / (6144 - 1812)), MidpointRounding.AwayFromZero)
                         End If
 
-                        ' Scales by iScreenBigWidth / &H500, a factor of 1.05, then keeps the
+                        ' Scales by iScreenBigWidth / 1280, a factor of 1.05, then keeps the
                         ' track's aspect ratio. Example: 228 gives 239.4, rounded to 239, and
                         ' a 3978 x 1989 track then gets a height of 120.
-                        iMinimapWidth = Math.Round(iMinimapWidth * iScreenBigWidth / &H500, MidpointRounding.AwayFromZero)
+                        iMinimapWidth = Math.Round(iMinimapWidth * iScreenBigWidth / 1280, MidpointRounding.AwayFromZero)
                         iMinimapHeight = Math.Round(iMinimapWidth * iTrackHeight / iTrackWidth, MidpointRounding.AwayFromZero)
                     End If
                     TLog("08b) Minimap size detected:")
