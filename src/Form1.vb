@@ -571,7 +571,7 @@ Public Class Form1
         lLapTimeType(0) = LapTimeType_FASTEST
         lSectorTimeStamp(0) = 0
         lSectorTimeFastest(0) = 9 * 10 ^ 7
-        lSectorTimeType(0) = LapTimeType_FASTEST
+        lSectorTimeType(0) = SectorTimeType_FASTEST
         iNextSectorLine = 0
 
         ' Must exist before the tracking loop, which copies the 23x23 area around the circle
@@ -1858,7 +1858,7 @@ Public Class Form1
         TLog2("iGameStateRacingTimeCharDotOffsetX = " & iGameStateRacingTimeCharDotOffsetX.ToString)
 
         'SET TENTHOFFSET
-        Select Case (lGameFrame / 6) Mod 10
+        Select Case (lGameFrame / iGameFrameRecordingInterval) Mod 10
             ' Cases 0 to 9 hold per-digit offsets of the indicator pixel inside the tenths
             ' character. The selector uses floating division, so lGameFrame must be a multiple
             ' of 6. Otherwise no case matches and the offsets from the previous call stay.
