@@ -351,18 +351,8 @@ Public Class Form1
     End Function
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Dim testTimeStamp As Long
-        Dim bTest As Boolean = False
-        Dim sMsg As String
-
-        For i As Integer = 2 To 10
-        Next
-
-        Dim bTestDoNewTests As Boolean = True
-
         Dim oTTS = CreateObject("SAPI.spvoice")
         If oTTS.getvoices.count > 1 Then oTTS.voice = oTTS.getvoices.item(1)
-        Dim bTTS As Boolean = False
         ' Runs before config.txt is read, so the log file is opened according to the default
         ' iLoggingMode of 1, not the configured value.
         CreateLogFile()
@@ -535,7 +525,6 @@ Public Class Form1
         ' come before the records load.
         ListBoxSectorRecords.Items.Add("S PB:")
 
-        Dim bMon As Boolean = True
         PictureBox1.Visible = True
         PictureBox1.BorderStyle = BorderStyle.None
         PictureBox1.BackColor = Drawing.Color.Black
@@ -560,9 +549,6 @@ Public Class Form1
         lLapTime(0) = 0
         ReDim lSectorTime(0), lSectorTimeStamp(0), lSectorTimeType(0), lSectorTimeFastest(0)
         lSectorTime(0) = 0
-
-        Dim tsStopWatch2 As DateTime = DateTime.Now
-        testTimeStamp = tsStopWatch2.Ticks
 
         lLapTimeStamp(0) = 0
         ' 9*10^7 in 1/10000 s is 9000 s and means no record yet; the displays compare against
@@ -607,12 +593,10 @@ Public Class Form1
     ''' tracking loop and does not return.
     ''' </summary>
     Private Sub GetForegroundWindowInfo(Optional bSetWindowSize As Boolean = False)
-        Dim lRet As Long
         Dim frgndWindow1 As IntPtr = GetForegroundWindow()
         ' Until a game window is found the foreground window is examined. After that the
         ' stored handle is used even when another window has focus.
-        Dim bFound As Boolean = hwndRacing.Equals(IntPtr.Zero)
-        If bFound = False Then
+        If Not hwndRacing.Equals(IntPtr.Zero) Then
             frgndWindow1 = hwndRacing
         End If
 
@@ -620,9 +604,8 @@ Public Class Form1
             Dim length As Integer = GetWindowTextLength(frgndWindow1)
             ' One extra character for the terminating null that GetWindowTextW writes.
             Dim val As New StringBuilder("", length + 1)
-            Dim bTemp As Boolean = length > 0
 
-            If bTemp Then
+            If length > 0 Then
                 GetWindowTextW(frgndWindow1, val, val.Capacity)
             End If
 
@@ -633,8 +616,7 @@ Public Class Form1
 
             ' Fullscreen means the outer window rectangle equals the primary screen size; such
             ' a window is never resized.
-            Dim bTempFullScreen As Boolean = runwidth = iScreenWidth And runheight = iScreenHeight
-            If bTempFullScreen Then
+            If runwidth = iScreenWidth And runheight = iScreenHeight Then
                 bWindowIsFullscreen = True
             Else
                 bWindowIsFullscreen = False
@@ -649,8 +631,6 @@ Public Class Form1
                 bWindowNameIsUR2D2 = False
             End If
 
-            Dim bFrame As Boolean = True
-
             If bSetWindowSize Then
                 If bWindowNameIsUR2D2 Then
                     If Not (bWindowIsFullscreen) Then
@@ -659,17 +639,15 @@ Public Class Form1
                         ' and height + 39.
                         If (runwidth <> iScreenCustomWidth + iSystemMetricBorderLeft + iSystemMetricBorderRight) Or runheight <> iSystemMetricBorderTop + iSystemMetricBorderBottom + iScreenCustomHeight Then
                             If Not (bWindowHasBeenResized) Then
-                                Dim retClientSize As Boolean = True
-                                Dim retWindowRect As Boolean = True
                                 ' Moves the window to 0,0 and resizes it once. SWP_NOZORDER
                                 ' keeps the stacking order and makes hWndInsertAfter ignored.
-                                lRet = SetWindowPos(frgndWindow1, IntPtr.Zero, 0, 0, iSystemMetricBorderLeft + iSystemMetricBorderRight + iScreenCustomWidth, iSystemMetricBorderTop + iSystemMetricBorderBottom + iScreenCustomHeight, SWP_NOZORDER)
+                                SetWindowPos(frgndWindow1, IntPtr.Zero, 0, 0, iSystemMetricBorderLeft + iSystemMetricBorderRight + iScreenCustomWidth, iSystemMetricBorderTop + iSystemMetricBorderBottom + iScreenCustomHeight, SWP_NOZORDER)
                                 bWindowHasBeenResized = True
                             Else
                                 ' After the one resize, a size mismatch only reapplies the
                                 ' window's current rectangle, so a later move or resize by the
                                 ' user is kept.
-                                lRet = SetWindowPos(frgndWindow1, IntPtr.Zero, tRect.Left, tRect.Top, runwidth, runheight, SWP_NOZORDER)
+                                SetWindowPos(frgndWindow1, IntPtr.Zero, tRect.Left, tRect.Top, runwidth, runheight, SWP_NOZORDER)
                             End If
                         End If
                     End If
@@ -712,7 +690,6 @@ Public Class Form1
                 cCropGameStateRacingIndicatorPixel = getPixelOfWindow(frgndWindow1, 701, 82)
 
                 If cCropGameStateRacingIndicatorPixel.R = 193 And cCropGameStateRacingIndicatorPixel.G = 211 And cCropGameStateRacingIndicatorPixel.B = 255 And bSectorsLoaded Then
-                    Dim bTrack2 As Boolean = True
                     Dim bTest As Boolean = False
                     ' Busy-waits on the UI thread, with no timeout, until the pixel at 851,
                     ' 86 leaves that colour.
@@ -725,7 +702,6 @@ Public Class Form1
                     Loop Until bTest
                     GC.Collect()
 
-                    Dim bFindMap As Boolean = True
                     TLog2("14) Detection of RedCircle Position in Minimap Area")
                     StopWatchStart()
 
@@ -831,14 +807,11 @@ Public Class Form1
                         tGameFrame(iCount).dRedCircleWeightedMidX = dRedCircleWeightedMidX
                         tGameFrame(iCount).dRedCircleWeightedMidY = dRedCircleWeightedMidY
                     Next
-                    Dim bCheck As Boolean = True
                     TLog2("STEP 15) Detection of Game Frame changing frequently each 0.1sec ..........................")
-                    Dim bTimerTest As Boolean
                     ' Runs for the rest of the session, one pass per 0.1 s of game time. It
                     ' has no exit, so it ends only through ToolClosing, which ends the
                     ' process, and Timer1_Tick never returns from this call.
                     Do
-                        bTimerTest = True
                         ' Resets the reference for the time budgets in
                         ' getGameStateRacingTimeTenthChangingIndicatorPixel and
                         ' DetectGameStateRacingTimeTenthChanging. It must stay at the top of
@@ -860,13 +833,11 @@ Public Class Form1
                         If lTimeStampDuration(1) > 17 * 10000 Then
                             TLog2("                 o grCropRedCircleArea.CopyFromScreen 23x23 took weirdly long: " & (lTimeStamp(1) - lTimeStamp(0)).ToString)
                         End If
-                        Dim bFindCircleTest As Boolean = True
 
                         Dim cCropRedCircleAreaPixel As New Drawing.Color
                         ' VB upper bounds make this 24x24, one larger than the crop, as
                         ' RedCircleClosed requires.
                         Dim pixelsRedCircle(iRedCircleUpdateCropWidth, iRedCircleUpdateCropWidth) As UInt16
-                        Dim parentBoxCircleGrandchildBox As Boolean = False
                         Dim bCircleUpdated As Boolean = False
                         ' Seeds are searched only within 8 pixels of the crop centre on even
                         ' offsets: 9 x 9 = 81 samples from 3 to 19. The car must stay within
@@ -946,7 +917,6 @@ Public Class Form1
 
                                         TLog2("    - GF=" & lGameFrame.ToString("0000") & " RCwmXY=(" & dRedCircleWeightedMidX.ToString("000.000") & "|" & dRedCircleWeightedMidY.ToString("000.000") & ") v=" & dRedCircleWeightedMidSpeed.ToString("00.0000"))
 
-                                        bFindCircleTest = True
                                         Try
                                             PictureBox1.Refresh()
                                         Catch ex As Exception
@@ -954,7 +924,6 @@ Public Class Form1
                                             TLog2("Call PictureBox1.Refresh() failed!")
                                         End Try
 
-                                        parentBoxCircleGrandchildBox = True
                                         bCircleUpdated = True
                                         Exit For
                                     Else
@@ -980,13 +949,12 @@ Public Class Form1
                                 End If
                             Next k2
 
-                            If parentBoxCircleGrandchildBox Then
+                            If bCircleUpdated Then
                                 Exit For
                             End If
                         Next
 
                         If Not bCircleUpdated Then
-                            Dim bClosing As Boolean = True
                             TLog2("24) Red circle not found: probably due to escape key hit! Tool closing...")
                             ToolClosing()
                         End If
@@ -1015,10 +983,6 @@ Public Class Form1
 
                         ' Kept in step with lGameFrame; 18 frames at the start give 3 tenths.
                         iTenthsPassed = Math.Floor(lGameFrame / iGameFrameRecordingInterval)
-
-                        Dim bDrawn As Boolean = True
-
-                        Dim bCrossed As Boolean = True
 
                         Dim intersection_x As Single
                         Dim intersection_y As Single
@@ -1057,8 +1021,6 @@ Public Class Form1
                                 ' Form1_Load, so crossing 1 is timed from the sync start.
                                 ReDim Preserve lSectorTime(lSectorLinesCrossedCount), lSectorTimeStamp(lSectorLinesCrossedCount), lSectorTimeType(lSectorLinesCrossedCount)
 
-                                Dim bTemp12 As Boolean = False
-
                                 ' The stamp is in 1/10000 s. The previous position is at
                                 ' lGameFrame - 6 frames, and the crossing adds sngES of the
                                 ' 0.1 s step. Example: lGameFrame 606 and sngES 0.4 give (600
@@ -1068,7 +1030,6 @@ Public Class Form1
                                 lSectorTimeType(lSectorLinesCrossedCount) = SectorTimeType_NORMAL
 
                                 '#Calculate PB / Audio Announcement:
-                                Dim bTemp2 As Boolean = True
 
                                 ' The first crossing only starts timing, and each later
                                 ' crossing closes a sector. Example with 3 lines: crossings 2,
@@ -1199,17 +1160,11 @@ Public Class Form1
                         GC.Collect()
                         updateTimeStamp(5)
 
-                        Dim bTemp9 As Boolean = False
-                        Dim bTemp10 As Boolean = False
-
                         TLog2("Mem=" & GC.GetTotalMemory(True).ToString)
 
                         GC.Collect()
-                        Dim bTemp11 As Boolean = True
                     Loop
                 End If
-
-                Dim bGhostActive As Boolean = True
 
                 Dim bTempMM As Boolean = False
 
@@ -1582,7 +1537,6 @@ Public Class Form1
     ''' </summary>
     Private Sub CreateOvalLoopPoints(ByRef pOvalLoop() As POINTOVALLOOP)
         Dim iOvalPointsCount As Integer = 0
-        Dim iCropAreaBoolBox(48, 48) As Boolean
 
         Dim iX2 As Integer
         Dim iY2 As Integer
@@ -1728,10 +1682,8 @@ Public Class Form1
     ''' so the x correction below stays local.
     ''' </summary>
     Sub DetectGameStateRacingTimeTenthChanging(ByVal tScreenPosition As SCREEN_POSITION)
-        Dim bSizeFound As Boolean = False
         bDetectGameStateRacingTimeTenthChangingCroppedSaved = False
 
-        Dim bTestAction As Boolean = True
         TLog2("DetectGameStateRacingTimeTenthChanging time stamp 1: " & (System.DateTime.Now.Ticks - lStopWatchLogTimeStampStart).ToString)
 
         ' Shifts x by -1 to 2 to the first column that is bright blue in the last cropped time
@@ -1747,14 +1699,12 @@ Public Class Form1
         TLog2("DetectGameStateRacingTimeTenthChanging time stamp 2 (before Do Start): " & (System.DateTime.Now.Ticks - lStopWatchLogTimeStampStart).ToString)
 
         Dim bCheck As Boolean = False
-        Dim bTest34 As Boolean
         Do
             TLog2("DetectGameStateRacingTimeTenthChanging time stamp 3.1 (Do Start, in Do Loop): " & (System.DateTime.Now.Ticks - lStopWatchLogTimeStampStart).ToString)
             ' 1.5*10^6 ticks is 150 ms after the StopWatchStart at the top of the tracking
             ' step. Past that the change counts as missed and the tool closes.
             If System.DateTime.Now.Ticks - lStopWatchLogTimeStampStart > 1.5 * 10 ^ 6 Then
                 TLog2("DetectGameStateRacingTimeTenthChanging failed to catch tenth changing or started too late")
-                Dim bWarningSectorTimeIncrementPassedTooOften As Boolean = True
                 Dim TestBitmap20 As Bitmap = New Bitmap(90 + 20, 16)
                 TLog2("ticks passed now1: " & (System.DateTime.Now.Ticks - lStopWatchLogTimeStampStart).ToString)
                 Dim TestGraphics20 As Drawing.Graphics = Drawing.Graphics.FromImage(TestBitmap20)
@@ -1776,7 +1726,6 @@ Public Class Form1
 
             If 0 And Not bDetectGameStateRacingTimeTenthChangingCroppedSaved Then
                 TLog2("Saving GameTime Image")
-                Dim bSaveImage As Boolean = True
                 Dim TestBitmap19 As Bitmap = New Bitmap(28 * 2, 16 * 2)
                 Dim TestGraphics19 As Drawing.Graphics = Drawing.Graphics.FromImage(TestBitmap19)
                 TestGraphics19.CopyFromScreen(New Point(tScreenPosition.x - 28, tScreenPosition.y - 16), Point.Empty, TestBitmap19.Size)
@@ -1812,15 +1761,11 @@ Public Class Form1
 
         Dim tResultsSCREEN_POSITION As SCREEN_POSITION
 
-        Dim bTestAction As Boolean = True
-
         TLog2("getGameStateRacingTimeTenthChangingIndicatorPixel time stamp 1 (before crop): " & (System.DateTime.Now.Ticks - lStopWatchLogTimeStampStart).ToString)
         If System.DateTime.Now.Ticks - lStopWatchLogTimeStampStart > 1 * 10 ^ 6 Then
             TLog2("getGameStateRacingTimeTenthChangingIndicatorPixel started too late")
             ToolClosing()
         End If
-        Dim bConnected As Boolean = True
-        Dim bRain As Boolean = True
         ' iCropTimeAreaStartX and Y are absolute screen coordinates, so the crop depends on
         ' where the game window sits on screen.
         grCropTimeArea.CopyFromScreen(New Point(iCropTimeAreaStartX, iCropTimeAreaStartY), Point.Empty, imgCropTimeArea.Size)
@@ -1942,9 +1887,7 @@ Public Class Form1
     ''' </summary>
     Public Sub ToolClosing()
         TLog2("24) Tool Closing")
-        Dim bSaveImages As Boolean = True
         TLog2("Saving last GameTime Image")
-        Dim bSaveGameTimeImage As Boolean = True
         Dim TestBitmap21 As Bitmap = New Bitmap(142, 16)
         Dim TestGraphics21 As Drawing.Graphics = Drawing.Graphics.FromImage(TestBitmap21)
         TestGraphics21.CopyFromScreen(New Point(778, 82), Point.Empty, TestBitmap21.Size)
@@ -1954,7 +1897,6 @@ Public Class Form1
         bDetectGameStateRacingTimeTenthChangingCroppedSaved = True
         bEndOfLoopTookTooLongScreenshotTaken = True
         TLog2("Saving last imgCropTimeArea")
-        Dim bSaveCropArea As Boolean = True
         If iLoggingMode >= 2 Then
             imgCropTimeArea.Save("UR2D 2 Sector Tool files\logs\" & System.DateTime.Now.Ticks & " last imgCropTimeArea.png")
         End If
@@ -1976,7 +1918,6 @@ Public Class Form1
             Directory.CreateDirectory(Application.StartupPath & "\UR2D 2 Sector Tool files\cropdata")
         End If
         Dim tSW As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(sFileNameCropData, False)
-        Dim bTest As Boolean = False
         For i As Integer = 3 To arrGameStateRacingTimeCharDotOffsetX.Length - 1
             tSW.WriteLine(arrGameStateRacingTimeCharDotOffsetX(i))
         Next
@@ -1992,7 +1933,6 @@ Public Class Form1
         If System.IO.File.Exists(sFileNameCropData) Then
             TLog2("15) Loading Crop Data...")
             Dim tSR As StreamReader = My.Computer.FileSystem.OpenTextFileReader(sFileNameCropData)
-            Dim bTest As Boolean = False
             While Not tSR.EndOfStream
                 ReDim Preserve arrGameStateRacingTimeCharDotOffsetX(arrGameStateRacingTimeCharDotOffsetX.Length)
                 arrGameStateRacingTimeCharDotOffsetX(arrGameStateRacingTimeCharDotOffsetX.Length - 1) = tSR.ReadLine
