@@ -603,20 +603,20 @@ Public Class Form1
         If Not frgndWindow1.Equals(IntPtr.Zero) Then
             Dim length As Integer = GetWindowTextLength(frgndWindow1)
             ' One extra character for the terminating null that GetWindowTextW writes.
-            Dim val As New StringBuilder("", length + 1)
+            Dim sbWindowTitle As New StringBuilder("", length + 1)
 
             If length > 0 Then
-                GetWindowTextW(frgndWindow1, val, val.Capacity)
+                GetWindowTextW(frgndWindow1, sbWindowTitle, sbWindowTitle.Capacity)
             End If
 
             Dim tRect As RECT = New RECT
             GetWindowRect(frgndWindow1, tRect)
-            Dim runwidth As Integer = tRect.Right - tRect.Left
-            Dim runheight As Integer = tRect.Bottom - tRect.Top
+            Dim iWindowWidth As Integer = tRect.Right - tRect.Left
+            Dim iWindowHeight As Integer = tRect.Bottom - tRect.Top
 
             ' Fullscreen means the outer window rectangle equals the primary screen size; such
             ' a window is never resized.
-            If runwidth = iScreenWidth And runheight = iScreenHeight Then
+            If iWindowWidth = iScreenWidth And iWindowHeight = iScreenHeight Then
                 bWindowIsFullscreen = True
             Else
                 bWindowIsFullscreen = False
@@ -624,7 +624,7 @@ Public Class Form1
 
             Dim bWindowNameIsUR2D2 As Boolean
             ' Exact, case-sensitive title match, so a title with extra text is not recognised.
-            If val.ToString() = "Ultimate Racing 2D" Or val.ToString() = "Ultimate Racing 2D 2" Or val.ToString() = "Turbo Sliders" Then
+            If sbWindowTitle.ToString() = "Ultimate Racing 2D" Or sbWindowTitle.ToString() = "Ultimate Racing 2D 2" Or sbWindowTitle.ToString() = "Turbo Sliders" Then
                 bWindowNameIsUR2D2 = True
                 hwndRacing = frgndWindow1
             Else
@@ -637,7 +637,7 @@ Public Class Form1
                         ' The target outer size is the custom size plus the configured
                         ' borders. With the default borders 8, 8, 31 and 8 that is width + 16
                         ' and height + 39.
-                        If (runwidth <> iScreenCustomWidth + iSystemMetricBorderLeft + iSystemMetricBorderRight) Or runheight <> iSystemMetricBorderTop + iSystemMetricBorderBottom + iScreenCustomHeight Then
+                        If (iWindowWidth <> iScreenCustomWidth + iSystemMetricBorderLeft + iSystemMetricBorderRight) Or iWindowHeight <> iSystemMetricBorderTop + iSystemMetricBorderBottom + iScreenCustomHeight Then
                             If Not (bWindowHasBeenResized) Then
                                 ' Moves the window to 0,0 and resizes it once. SWP_NOZORDER
                                 ' keeps the stacking order and makes hWndInsertAfter ignored.
@@ -647,7 +647,7 @@ Public Class Form1
                                 ' After the one resize, a size mismatch only reapplies the
                                 ' window's current rectangle, so a later move or resize by the
                                 ' user is kept.
-                                SetWindowPos(frgndWindow1, IntPtr.Zero, tRect.Left, tRect.Top, runwidth, runheight, SWP_NOZORDER)
+                                SetWindowPos(frgndWindow1, IntPtr.Zero, tRect.Left, tRect.Top, iWindowWidth, iWindowHeight, SWP_NOZORDER)
                             End If
                         End If
                     End If
@@ -690,16 +690,16 @@ Public Class Form1
                 cCropGameStateRacingIndicatorPixel = getPixelOfWindow(frgndWindow1, 701, 82)
 
                 If cCropGameStateRacingIndicatorPixel.R = 193 And cCropGameStateRacingIndicatorPixel.G = 211 And cCropGameStateRacingIndicatorPixel.B = 255 And bSectorsLoaded Then
-                    Dim bTest As Boolean = False
+                    Dim bTimeAreaPixelChanged As Boolean = False
                     ' Busy-waits on the UI thread, with no timeout, until the pixel at 851,
                     ' 86 leaves that colour.
                     Do
                         cCropTimeAreaPixel = getPixelOfWindow(hwndRacing, 851, 86)
                         If cCropTimeAreaPixel.R = 193 And cCropTimeAreaPixel.G = 211 And cCropTimeAreaPixel.B = 255 Then
                         Else
-                            bTest = True
+                            bTimeAreaPixelChanged = True
                         End If
-                    Loop Until bTest
+                    Loop Until bTimeAreaPixelChanged
                     GC.Collect()
 
                     TLog2("14) Detection of RedCircle Position in Minimap Area")
@@ -721,7 +721,7 @@ Public Class Form1
                     ' One larger than the crop in each direction, as RedCircleClosed requires.
                     Dim pixels(iMinimapWidth, iMinimapHeight) As UInt16
 
-                    Dim bTest1 As Boolean = False
+                    Dim bRedCircleFound As Boolean = False
 
                     ' Only every fourth pixel in each direction is tried as a seed, so a red
                     ' circle narrower than 4 pixels can be missed.
@@ -765,10 +765,10 @@ Public Class Form1
                                     dRedCircleWeightedMidY = dRedCircleWeightedMidY / dRedCircleWeightedPixels
 
                                     TLog2("    - Red circle found: " & dRedCircleWeightedMidX.ToString & " , " & dRedCircleWeightedMidY.ToString)
-                                    bTest1 = True
+                                    bRedCircleFound = True
                                     bRedCircleDetected = True
-                                    ' Exit For only leaves the j loop; bTest1 ends the i loop
-                                    ' below.
+                                    ' Exit For only leaves the j loop; bRedCircleFound ends the
+                                    ' i loop below.
                                     Exit For
                                 Else
                                     TLog2(" - Red pixel found that was not part of a circle!")
@@ -777,7 +777,7 @@ Public Class Form1
                             End If
 
                         Next
-                        If bTest1 Then Exit For
+                        If bRedCircleFound Then Exit For
                     Next
 
                     TLog("    - " & (CStr(System.DateTime.Now.Ticks - lStopWatchLogTimeStampStart) & " ticks passed! (First Red ScreenCopy + Find Red Pixel that is part of a Red Circle (differs from track to track))"))
@@ -853,10 +853,10 @@ Public Class Form1
                                     ' Cleared first, since a seed at the minimap edge in the
                                     ' first search may have raised it.
                                     bErrorInFunctionRedCircleClosedOutOfBounds = False
-                                    Dim bPixel As Boolean = RedCircleClosed(k, k2, pixelsRedCircle, imgCropRedCircleArea)
+                                    Dim bRedCircleClosed As Boolean = RedCircleClosed(k, k2, pixelsRedCircle, imgCropRedCircleArea)
 
-                                    ' This is checked before bPixel, so a fill that touched
-                                    ' the crop edge closes the tool with the bounds message.
+                                    ' This is checked before bRedCircleClosed, so a fill that
+                                    ' touched the crop edge closes the tool with the bounds message.
                                     If bErrorInFunctionRedCircleClosedOutOfBounds Then
                                         TLog2("iX=" & k.ToString & " iY=" & k2.ToString)
                                         TLog2("Error: Red circle cropping area too small - please expand the area by at least 2x2 pixels!")
@@ -866,7 +866,7 @@ Public Class Form1
                                         ToolClosing()
                                     End If
 
-                                    If bPixel Then
+                                    If bRedCircleClosed Then
                                         'Red Circle found
                                         dRedCircleWeightedMidOldX = dRedCircleWeightedMidX
                                         dRedCircleWeightedMidOldY = dRedCircleWeightedMidY
@@ -998,16 +998,17 @@ Public Class Form1
                             ' must therefore be crossed in file order. While a line is not
                             ' crossed, later lines are not tested.
                             If get_line_intersection(dRedCircleWeightedMidOldX, dRedCircleWeightedMidOldY, dRedCircleWeightedMidX, dRedCircleWeightedMidY, tSectorLine(iNextSectorLine).x1, tSectorLine(iNextSectorLine).y1, tSectorLine(iNextSectorLine).x2, tSectorLine(iNextSectorLine).y2, intersection_x, intersection_y) Then
-                                Dim sngES As Single 'passed fraction of the check interval when the sector line was crossed
+                                Dim sngCrossedFraction As Single 'passed fraction of the check interval when the sector line was crossed
 
-                                ' sngES is the fraction of the step at which the line was
-                                ' crossed. Example: old x 100, new x 110 and intersection x
-                                ' 104 give 0.4. The y form is used when the intersection lies
-                                ' at the old x, which covers a move with no change in x.
+                                ' sngCrossedFraction is the fraction of the step at which the
+                                ' line was crossed. Example: old x 100, new x 110 and
+                                ' intersection x 104 give 0.4. The y form is used when the
+                                ' intersection lies at the old x, which covers a move with no
+                                ' change in x.
                                 If intersection_x <> dRedCircleWeightedMidOldX Then
-                                    sngES = (intersection_x - dRedCircleWeightedMidOldX) / (dRedCircleWeightedMidX - dRedCircleWeightedMidOldX)
+                                    sngCrossedFraction = (intersection_x - dRedCircleWeightedMidOldX) / (dRedCircleWeightedMidX - dRedCircleWeightedMidOldX)
                                 Else
-                                    sngES = (intersection_y - dRedCircleWeightedMidOldY) / (dRedCircleWeightedMidY - dRedCircleWeightedMidOldY)
+                                    sngCrossedFraction = (intersection_y - dRedCircleWeightedMidOldY) / (dRedCircleWeightedMidY - dRedCircleWeightedMidOldY)
                                 End If
 
                                 lSectorLinesCrossedCount += 1
@@ -1022,10 +1023,10 @@ Public Class Form1
                                 ReDim Preserve lSectorTime(lSectorLinesCrossedCount), lSectorTimeStamp(lSectorLinesCrossedCount), lSectorTimeType(lSectorLinesCrossedCount)
 
                                 ' The stamp is in 1/10000 s. The previous position is at
-                                ' lGameFrame - 6 frames, and the crossing adds sngES of the
-                                ' 0.1 s step. Example: lGameFrame 606 and sngES 0.4 give (600
-                                ' / 60 + 0.04) * 10000 = 100400.
-                                lSectorTimeStamp(lSectorLinesCrossedCount) = Math.Round(10000 * ((lGameFrame - iGameFrameSectorCheckInterval) / iGameFramesPerSecond + (1 / 10) * sngES))
+                                ' lGameFrame - 6 frames, and the crossing adds sngCrossedFraction
+                                ' of the 0.1 s step. Example: lGameFrame 606 and
+                                ' sngCrossedFraction 0.4 give (600 / 60 + 0.04) * 10000 = 100400.
+                                lSectorTimeStamp(lSectorLinesCrossedCount) = Math.Round(10000 * ((lGameFrame - iGameFrameSectorCheckInterval) / iGameFramesPerSecond + (1 / 10) * sngCrossedFraction))
                                 lSectorTime(lSectorLinesCrossedCount) = lSectorTimeStamp(lSectorLinesCrossedCount) - lSectorTimeStamp(lSectorLinesCrossedCount - 1)
                                 lSectorTimeType(lSectorLinesCrossedCount) = SectorTimeType_NORMAL
 
@@ -1092,22 +1093,22 @@ Public Class Form1
                                         sSectorTimeRecordDiffBox = "+" & Math.Round(Math.Abs(lSectorTimeRecordDiff) / 10000, 4).ToString(sSectorTimeDisplayFormat)
                                     End If
 
-                                    Dim iActualLapNumber As String
+                                    Dim sLapAndSectorNumber As String
                                     ' Lap number of this sector, counted from 1. Example with
                                     ' 3 lines: crossings 2 to 4 are lap 1 and crossings 5 to 7
                                     ' are lap 2, shown as "001 01" together with the sector
                                     ' number.
-                                    iActualLapNumber = (Math.Floor((lSectorLinesCrossedCount - 2) / tSectorLine.Count) + 1).ToString("000")
-                                    iActualLapNumber = iActualLapNumber & " " & iActualSectorNumber.ToString("00")
+                                    sLapAndSectorNumber = (Math.Floor((lSectorLinesCrossedCount - 2) / tSectorLine.Count) + 1).ToString("000")
+                                    sLapAndSectorNumber = sLapAndSectorNumber & " " & iActualSectorNumber.ToString("00")
                                     Dim sSectorTime As String
                                     ' Running lap time, found by subtracting the stamp from as
                                     ' many crossings back as the sector number. Example with 3
                                     ' lines at crossing 4, sector 3: stamp 4 minus stamp 1 is
                                     ' the whole lap.
-                                    sSectorTime = iActualLapNumber & " " & Math.Round((lSectorTimeStamp(lSectorLinesCrossedCount) - lSectorTimeStamp(lSectorLinesCrossedCount - ((lSectorLinesCrossedCount - 2) Mod tSectorLine.Count + 1))) / 10000, 4).ToString("00.000")
+                                    sSectorTime = sLapAndSectorNumber & " " & Math.Round((lSectorTimeStamp(lSectorLinesCrossedCount) - lSectorTimeStamp(lSectorLinesCrossedCount - ((lSectorLinesCrossedCount - 2) Mod tSectorLine.Count + 1))) / 10000, 4).ToString("00.000")
 
                                     Dim sTimeUsedForTTS As String = Math.Round((lSectorTime(lSectorLinesCrossedCount)) / 10000, 4).ToString(sSectorTimeDisplayFormat)
-                                    TLog("         + " & sSectorTime & " " & sTimeUsedForTTS & " " & sSectorTimeRecordDiffBox & " [%CrossedSector: " & (sngES * 100).ToString("00") & "]")
+                                    TLog("         + " & sSectorTime & " " & sTimeUsedForTTS & " " & sSectorTimeRecordDiffBox & " [%CrossedSector: " & (sngCrossedFraction * 100).ToString("00") & "]")
                                     ' Row n of the data list shows sector n; row 0 is the
                                     ' header added when the records load.
                                     ListBoxSectorData.Items.Item(iActualSectorNumber) = sSectorTime & " " & sTimeUsedForTTS & " " & sSectorTimeRecordDiffBox
@@ -1121,14 +1122,14 @@ Public Class Form1
                                         Case 1
                                             sTTS = (Math.Round(lSectorTime(lSectorLinesCrossedCount) / 10000, 4)).ToString(sSectorTimeTTSOutputFormat)
                                         Case 2
-                                            Dim lSectorRecordTimeDiffBall As Long = Math.Round((Math.Round(Math.Abs(lSectorTimeRecordDiff) / 10000, 4)))
-                                            If lSectorRecordTimeDiffBall < 0 Then
+                                            Dim lSectorTimeRecordDiffRounded As Long = Math.Round((Math.Round(Math.Abs(lSectorTimeRecordDiff) / 10000, 4)))
+                                            If lSectorTimeRecordDiffRounded < 0 Then
                                                 sTTS = "-"
                                             End If
-                                            If Math.Abs(lSectorRecordTimeDiffBall) > 10000 Then
-                                                sTTS = sTTS & lSectorRecordTimeDiffBall.ToString(sSectorTimeDisplayFormat)
+                                            If Math.Abs(lSectorTimeRecordDiffRounded) > 10000 Then
+                                                sTTS = sTTS & lSectorTimeRecordDiffRounded.ToString(sSectorTimeDisplayFormat)
                                             Else
-                                                sTTS = sTTS & Strings.Right(lSectorRecordTimeDiffBall.ToString(sSectorTimeDisplayFormat), 2)
+                                                sTTS = sTTS & Strings.Right(lSectorTimeRecordDiffRounded.ToString(sSectorTimeDisplayFormat), 2)
                                             End If
                                         Case 3
                                         Case 4
@@ -1215,9 +1216,9 @@ Public Class Form1
                 If bTrackDetected = False Then
                     ' track.png must exist under the content folder and track ID, and only its
                     ' size is used. A missing file makes the Bitmap constructor throw.
-                    Dim bImgMinimapTest As New Bitmap(Path.Combine(sContentFolderPath, sTrackID, "track.png"))
-                    iTrackWidth = bImgMinimapTest.Width
-                    iTrackHeight = bImgMinimapTest.Height
+                    Dim imgTrack As New Bitmap(Path.Combine(sContentFolderPath, sTrackID, "track.png"))
+                    iTrackWidth = imgTrack.Width
+                    iTrackHeight = imgTrack.Height
                     bTrackIsBaseTrack = False
                     bTrackDetected = True
                     TLog("08) Track detected: ")
@@ -1274,13 +1275,13 @@ Public Class Form1
                         Dim iSectorNumber As Int16 = 0
                         While Not (tSRSectorLine.EndOfStream)
                             sLineText = tSRSectorLine.ReadLine
-                            Dim mycommasep As String() = Split(sLineText, " ")
+                            Dim sLineValues As String() = Split(sLineText, " ")
                             iSectorNumber = CShort(iSectorNumber + 1)
                             ReDim Preserve tSectorLine(iSectorNumber - 1)
-                            tSectorLine(iSectorNumber - 1).x1 = CShort(mycommasep(0))
-                            tSectorLine(iSectorNumber - 1).y1 = CShort(mycommasep(1))
-                            tSectorLine(iSectorNumber - 1).x2 = CShort(mycommasep(2))
-                            tSectorLine(iSectorNumber - 1).y2 = CShort(mycommasep(3))
+                            tSectorLine(iSectorNumber - 1).x1 = CShort(sLineValues(0))
+                            tSectorLine(iSectorNumber - 1).y1 = CShort(sLineValues(1))
+                            tSectorLine(iSectorNumber - 1).x2 = CShort(sLineValues(2))
+                            tSectorLine(iSectorNumber - 1).y2 = CShort(sLineValues(3))
                         End While
 
                         TLog("08c) Sectors loaded: " & tSectorLine.Count.ToString)
@@ -1698,21 +1699,21 @@ Public Class Form1
 
         TLog2("DetectGameStateRacingTimeTenthChanging time stamp 2 (before Do Start): " & (System.DateTime.Now.Ticks - lStopWatchLogTimeStampStart).ToString)
 
-        Dim bCheck As Boolean = False
+        Dim bTenthChanged As Boolean = False
         Do
             TLog2("DetectGameStateRacingTimeTenthChanging time stamp 3.1 (Do Start, in Do Loop): " & (System.DateTime.Now.Ticks - lStopWatchLogTimeStampStart).ToString)
             ' 1.5*10^6 ticks is 150 ms after the StopWatchStart at the top of the tracking
             ' step. Past that the change counts as missed and the tool closes.
             If System.DateTime.Now.Ticks - lStopWatchLogTimeStampStart > 1.5 * 10 ^ 6 Then
                 TLog2("DetectGameStateRacingTimeTenthChanging failed to catch tenth changing or started too late")
-                Dim TestBitmap20 As Bitmap = New Bitmap(90 + 20, 16)
+                Dim imgCropTimeAreaTooLate As Bitmap = New Bitmap(90 + 20, 16)
                 TLog2("ticks passed now1: " & (System.DateTime.Now.Ticks - lStopWatchLogTimeStampStart).ToString)
-                Dim TestGraphics20 As Drawing.Graphics = Drawing.Graphics.FromImage(TestBitmap20)
+                Dim grCropTimeAreaTooLate As Drawing.Graphics = Drawing.Graphics.FromImage(imgCropTimeAreaTooLate)
                 TLog2("ticks passed now2: " & (System.DateTime.Now.Ticks - lStopWatchLogTimeStampStart).ToString)
-                TestGraphics20.CopyFromScreen(New Point(502 + 222 - 20 + 74, 82), Point.Empty, TestBitmap20.Size)
+                grCropTimeAreaTooLate.CopyFromScreen(New Point(502 + 222 - 20 + 74, 82), Point.Empty, imgCropTimeAreaTooLate.Size)
                 TLog2("ticks passed now3: " & (System.DateTime.Now.Ticks - lStopWatchLogTimeStampStart).ToString)
                 If iLoggingMode >= 2 Then
-                    TestBitmap20.Save("UR2D 2 Sector Tool files\logs\" & System.DateTime.Now.Ticks & " cropT " & (System.DateTime.Now.Ticks - lStopWatchLogTimeStampStart).ToString & " after  cropTenth at Gameframe " & getTimeStringByGameFrame(lGameFrame, 2) & ".png")
+                    imgCropTimeAreaTooLate.Save("UR2D 2 Sector Tool files\logs\" & System.DateTime.Now.Ticks & " cropT " & (System.DateTime.Now.Ticks - lStopWatchLogTimeStampStart).ToString & " after  cropTenth at Gameframe " & getTimeStringByGameFrame(lGameFrame, 2) & ".png")
                 End If
                 bDetectGameStateRacingTimeTenthChangingCroppedSaved = True
                 TLog2("ticks passed now4: " & (System.DateTime.Now.Ticks - lStopWatchLogTimeStampStart).ToString)
@@ -1726,11 +1727,11 @@ Public Class Form1
 
             If 0 And Not bDetectGameStateRacingTimeTenthChangingCroppedSaved Then
                 TLog2("Saving GameTime Image")
-                Dim TestBitmap19 As Bitmap = New Bitmap(28 * 2, 16 * 2)
-                Dim TestGraphics19 As Drawing.Graphics = Drawing.Graphics.FromImage(TestBitmap19)
-                TestGraphics19.CopyFromScreen(New Point(tScreenPosition.x - 28, tScreenPosition.y - 16), Point.Empty, TestBitmap19.Size)
+                Dim imgCropTenth As Bitmap = New Bitmap(28 * 2, 16 * 2)
+                Dim grCropTenth As Drawing.Graphics = Drawing.Graphics.FromImage(imgCropTenth)
+                grCropTenth.CopyFromScreen(New Point(tScreenPosition.x - 28, tScreenPosition.y - 16), Point.Empty, imgCropTenth.Size)
                 If iLoggingMode >= 2 Then
-                    TestBitmap19.Save("UR2D 2 Sector Tool files\logs\" & System.DateTime.Now.Ticks & " Tenth at Gameframe " & lGameFrame.ToString & ".png")
+                    imgCropTenth.Save("UR2D 2 Sector Tool files\logs\" & System.DateTime.Now.Ticks & " Tenth at Gameframe " & lGameFrame.ToString & ".png")
                 End If
                 bDetectGameStateRacingTimeTenthChangingCroppedSaved = True
                 TLog2("Saving GameTime Image done")
@@ -1738,10 +1739,10 @@ Public Class Form1
             If imgCropTimeTenthIndicatorPixel.GetPixel(0, 0).B >= 250 Then
                 TLog2("imgCropTimeTenthIndicatorPixel.GetPixel(0, 0)=" & imgCropTimeTenthIndicatorPixel.GetPixel(0, 0).ToString)
             Else
-                bCheck = True
+                bTenthChanged = True
             End If
             TLog2("DetectGameStateRacingTimeTenthChanging time stamp 3.3 (imgCropTimeTenthIndicatorPixel.GetPixel done): " & (System.DateTime.Now.Ticks - lStopWatchLogTimeStampStart).ToString)
-        Loop Until bCheck
+        Loop Until bTenthChanged
     End Sub
 
     ''' <summary>
@@ -1888,11 +1889,11 @@ Public Class Form1
     Public Sub ToolClosing()
         TLog2("24) Tool Closing")
         TLog2("Saving last GameTime Image")
-        Dim TestBitmap21 As Bitmap = New Bitmap(142, 16)
-        Dim TestGraphics21 As Drawing.Graphics = Drawing.Graphics.FromImage(TestBitmap21)
-        TestGraphics21.CopyFromScreen(New Point(778, 82), Point.Empty, TestBitmap21.Size)
+        Dim imgCropLastGameTime As Bitmap = New Bitmap(142, 16)
+        Dim grCropLastGameTime As Drawing.Graphics = Drawing.Graphics.FromImage(imgCropLastGameTime)
+        grCropLastGameTime.CopyFromScreen(New Point(778, 82), Point.Empty, imgCropLastGameTime.Size)
         If iLoggingMode >= 2 Then
-            TestBitmap21.Save("UR2D 2 Sector Tool files\logs\" & System.DateTime.Now.Ticks & " Tenth at Gameframe " & lGameFrame.ToString & ".png")
+            imgCropLastGameTime.Save("UR2D 2 Sector Tool files\logs\" & System.DateTime.Now.Ticks & " Tenth at Gameframe " & lGameFrame.ToString & ".png")
         End If
         bDetectGameStateRacingTimeTenthChangingCroppedSaved = True
         bEndOfLoopTookTooLongScreenshotTaken = True
