@@ -1114,7 +1114,7 @@ Public Class Form1
                                     ListBoxSectorData.Items.Item(iActualSectorNumber) = sSectorTime & " " & sTimeUsedForTTS & " " & sSectorTimeRecordDiffBox
                                     ListBoxSectorData.Refresh()
 
-                                    'H. Audio Announcement
+                                    'Audio Announcement
                                     Dim iTTSOutputType As Byte = 1
                                     ' iTTSOutputType is fixed to 1, so the spoken text is the
                                     ' sector time with two decimals.
