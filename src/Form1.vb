@@ -488,7 +488,7 @@ Public Class Form1
             tSR.ReadLine()
             sTrackID = tSR.ReadLine
             tSR.ReadLine()
-            iLoggingMode = CSByte(tSR.ReadLine)
+            iLoggingMode = tSR.ReadLine
             tSR.ReadLine()
             'TTS IDs
             iTTSVoiceIDSectorNoPB = tSR.ReadLine
@@ -1276,7 +1276,7 @@ Public Class Form1
                         While Not (tSRSectorLine.EndOfStream)
                             sLineText = tSRSectorLine.ReadLine
                             Dim sLineValues As String() = Split(sLineText, " ")
-                            iSectorNumber = CShort(iSectorNumber + 1)
+                            iSectorNumber = iSectorNumber + 1
                             ReDim Preserve tSectorLine(iSectorNumber - 1)
                             tSectorLine(iSectorNumber - 1).x1 = CShort(sLineValues(0))
                             tSectorLine(iSectorNumber - 1).y1 = CShort(sLineValues(1))
